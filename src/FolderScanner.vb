@@ -31,7 +31,7 @@ Public Class FolderScanner
 
 		'* Find the files in root and subdirs
 		foundFiles = findFiles(rootFolder, Me.fileMask, scanSubFolders, worker, e)
-		s1.AddRange(foundFiles)
+		If Not (foundFiles Is Nothing) AndAlso Not (foundFiles(0) Is Nothing) Then s1.AddRange(foundFiles)
 
 		'* Ignore unwanted subdirectories
 		For Each curDir In ignoreDirs

@@ -78,7 +78,7 @@ Public Class MailSender
 				attSize = getAttachmentSize(fi.Length)
 
 				'* check against max mail size setting
-				If (curTotalSize + attSize > _MaxMailSizeInBytes) Then
+				If ((curTotalSize + attSize > _MaxMailSizeInBytes) And curTotalSize > 0) Then
 					'* the added attachment would exceed the MAX MAIL SIZE!
 					'* it starts the next mail part
 					curTotalSize = attSize

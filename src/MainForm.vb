@@ -32,14 +32,14 @@ Public Partial Class MainForm
 		Else
 			fileInfo = New FileInfo(Application.ExecutablePath)
 			urlPath = fileInfo.Directory.FullName
-			If (Strings.Right(urlPath,1) <> "\") Then
-				urlPath += "\"
+			If (Strings.Right(urlPath,1) <> DirectorySeparatorChar) Then
+				urlPath += DirectorySeparatorChar
 			End If
 			urlPath += "www"
 		End If
 
-		' This guarantees a trailing backslash before file names are appended.
-		If (Strings.Right(urlPath,1) <> "\") Then urlPath += "\"
+		' This guarantees a trailing separator before file names are appended.
+		If (Strings.Right(urlPath,1) <> DirectorySeparatorChar) Then urlPath += DirectorySeparatorChar
 
 		urlFile 	= "index.html"
 		' The thumbnails live under the www folder so the page can refer to them by a relative
@@ -328,7 +328,7 @@ Public Partial Class MainForm
 
 				case "ScanFolder"
 					Dim scanSubFolders As Boolean = false
-					Dim args(1) As String
+					Dim args(0) As String
 					Dim folderNm As String = web.Document.InvokeScript("getScanFolder")
 
 					' The script's return value is converted to Boolean when it is assigned.
@@ -518,7 +518,7 @@ Public Partial Class MainForm
 		Dim cnt As Integer = 0
 		Dim verticalPos As Integer = 0
 		Dim y as String        = ""
-		Dim args(3) As Object
+		Dim args(2) As Object
 
 		For Each p As PicInfo In pics
 			If ( p.ResizedFile  is nothing ) Then
@@ -683,10 +683,10 @@ Public Partial Class MainForm
 		'
 		' First, setup output folders
 		'
-		If (Strings.Right(output_folder, 1) <> "\") Then output_folder += "\"
+		If (Strings.Right(output_folder, 1) <> DirectorySeparatorChar) Then output_folder += DirectorySeparatorChar
 		' Send output goes to thumbs\output\, and "optimized" resizing writes a further final\
 		' below it.
-		output_folder += "output\"
+		output_folder += "output" & DirectorySeparatorChar
 
 		If (Directory.Exists(output_folder) = True) Then
 			' Failing to empty an existing folder only produces a warning, and sending continues.
@@ -804,7 +804,7 @@ Public Partial Class MainForm
 		If getFinalResizingMode() = "optimized" Then
 
 			web.Document.InvokeScript("showResizingPopup")
-			outputFolder = output_folder & "final\"
+			outputFolder = output_folder & "final" & DirectorySeparatorChar
 			If Not (Directory.Exists(outputFolder)) Then
 				Try
 					Directory.CreateDirectory(outputFolder)
@@ -927,8 +927,8 @@ Public Partial Class MainForm
 	Sub clearOutputFolders()
 		Dim output_folder As String = thumbnailsSavePath
 
-		If (Strings.Right(output_folder, 1) <> "\") Then output_folder += "\"
-		output_folder += "output\"
+		If (Strings.Right(output_folder, 1) <> DirectorySeparatorChar) Then output_folder += DirectorySeparatorChar
+		output_folder += "output" & DirectorySeparatorChar
 
 		If (Directory.Exists(output_folder)) then
 			' Output folder exists. Clear it, ignore errors :-/
@@ -1081,10 +1081,9 @@ Public Partial Class MainForm
 		Dim senderName    As String = ""
 		Dim senderAddress As String = ""
 
-		' Registry value names are case-insensitive, so "senderAddress" reads the value that
-		' saveSenderInfo writes as "SenderAddress".
+		' The value names are the ones saveSenderInfo writes.
 		senderName = RegValue(RegistryHive.CurrentUser, "Software\Norratro\CoolPictureMailer", "SenderName")
-		senderAddress = RegValue(RegistryHive.CurrentUser, "Software\Norratro\CoolPictureMailer", "senderAddress")
+		senderAddress = RegValue(RegistryHive.CurrentUser, "Software\Norratro\CoolPictureMailer", "SenderAddress")
 
 		If (senderName <> "") Then
 			setMailSenderName(senderName)

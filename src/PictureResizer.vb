@@ -41,7 +41,7 @@ Public Class PictureResizer
          ' The name is the content hash plus the original extension, so the same picture chosen
          ' from two paths maps to one copy. When that happens, the .dat file keeps the path
          ' written last.
-         Dim dest As String = di.FullName & "\" & MD5CalcFile(fil) & theFileInfo.Extension
+         Dim dest As String = di.FullName & Path.DirectorySeparatorChar & MD5CalcFile(fil) & theFileInfo.Extension
          ' Reports at most every 200 ms so the UI thread is not flooded. The percentage is always
          ' 0; only the current file is passed.
          If (DateTime.Now - LastReport).TotalMilliseconds > 200 Then
