@@ -253,7 +253,8 @@ Public Partial Class MainForm
 				Case "LogoClick"
 					Dim url As String
 					url = "http://www.norratro.nl"
-					System.Diagnostics.Process.Start(url)
+					' Mono's Process.Start of a web address gives up before it tries xdg-open.
+					If Environment.OSVersion.Platform = PlatformID.Unix Then System.Diagnostics.Process.Start("xdg-open", url) Else System.Diagnostics.Process.Start(url)
 
 				Case "SendMail"
 					' Fine. User clicked "Send !" button. Lets feed a message to our mailer his way:

@@ -99,6 +99,7 @@ Public Class Browser
 	Private owner As System.Windows.Forms.WebBrowser
 	Private context As IBrowsingContext
 	Private page As Page
+	Private address As String
 
 	Function Load(handle As IntPtr, width As Integer, height As Integer) As Boolean
 		owner = Control.FromHandle(handle)
@@ -136,7 +137,7 @@ Public Class Browser
 	''' returned, as a browser does.
 	''' </summary>
 	Sub Go(url As String)
-		Dim address As String = New Uri(url).AbsoluteUri
+		address = New Uri(url).AbsoluteUri
 		Dim document As AngleSharp.Dom.IDocument = Task.Run(Function() context.OpenAsync(address)).Result
 
 		' IE's window.navigate(url), through which the page calls the program.
@@ -161,6 +162,16 @@ Public Class Browser
 		Catch e As TargetInvocationException
 			Console.Error.WriteLine(e.InnerException)
 		End Try
+	End Sub
+
+	''' <summary>
+	''' Mono's WebBrowser asks for this (Refresh) whenever its form is disabled or enabled again, as
+	''' around every modal dialog, and takes the document away until the page is reported loaded. The
+	''' page has not expired, so it is kept and reported loaded at once: the code after the dialog
+	''' finds web.Document again.
+	''' </summary>
+	Sub Reload(options As ReloadOption)
+		RaiseEvent LoadFinished(Me, New LoadFinishedEventArgs(address))
 	End Sub
 
 	Private Shared Sub ReadConsole()
@@ -195,6 +206,9 @@ Public Class Page
 	End Property
 
 	Function InvokeScript(script As String) As String
+		' Mono's HtmlDocument.InvokeScript hands the call as eval ('name("a","b")'); a single quote in
+		' an argument would end that string early, so the call inside is run as it is.
+		If script.StartsWith("eval ('") AndAlso script.EndsWith("');") Then script = script.Substring(7, script.Length - 10)
 		Dim result As Object = DirectCast(node, AngleSharp.Dom.IDocument).ExecuteScript(script)
 		Return If(result Is Nothing, Nothing, result.ToString())
 	End Function
