@@ -69,10 +69,7 @@ Public Class SendTests
 		Page(form, "$(""rotate"").click()")
 		WaitFor(Function() Page(form, "getPictureSrcById(""pic1"")").EndsWith("?1"))
 
-		Fill(form, "a@example.org;b@example.org", "c@example.org", "Holiday", "original", "1")
-		Page(form, "$(""send"").click()")
-		WaitFor(Function() Page(form, "$(""dialog"").className") = "popup")
-		Assert.Equal("Succesfully sent 2 E-Mails", Page(form, "$(""dialogText"").innerHTML"))
+		Assert.Equal("Succesfully sent 2 E-Mails", Send(form, "a@example.org;b@example.org", "c@example.org", "Holiday", "original", "1"))
 		Assert.Equal("False", Page(form, "$(""send"").disabled"))
 
 		Dim mails() As String = server.Take()
@@ -98,10 +95,7 @@ Public Class SendTests
 		Dim form As MainForm = Open()
 		AddFiles(form, 1, MakeJpeg(Path.Combine(NewFolder(), "large.jpg"), 1600, 1200, 12))
 
-		Fill(form, "a@example.org", "", "Trip", "optimized", "2")
-		Page(form, "$(""send"").click()")
-		WaitFor(Function() Page(form, "$(""dialog"").className") = "popup")
-		Assert.Equal("Succesfully sent 1 E-Mail", Page(form, "$(""dialogText"").innerHTML"))
+		Assert.Equal("Succesfully sent 1 E-Mail", Send(form, "a@example.org", "", "Trip", "optimized", "2"))
 
 		Dim mail As String = server.Take().Single()
 		Assert.Equal("Trip", Header(mail, "Subject"))
@@ -113,10 +107,7 @@ Public Class SendTests
 		Dim form As MainForm = Open()
 		AddFiles(form, 1, MakeJpeg(Path.Combine(NewFolder(), "any.jpg"), 60, 40, 13))
 
-		Fill(form, "nobody", "", "Holiday", "original", "2")
-		Page(form, "$(""send"").click()")
-		WaitFor(Function() Page(form, "$(""dialog"").className") = "popup")
-		Assert.Equal("Enter one or more e-mail addresses at the 'To' field!", Page(form, "$(""dialogText"").innerHTML"))
+		Assert.Equal("Enter one or more e-mail addresses at the 'To' field!", Send(form, "nobody", "", "Holiday", "original", "2"))
 		Assert.Equal("False", Page(form, "$(""send"").disabled"))
 		Assert.Empty(server.Take())
 	End Sub
@@ -141,7 +132,10 @@ Public Class SendTests
 		Assert.Equal({"Split (part 1 of 2)", "Split (part 2 of 2)"}, server.Take().Select(Function(m) Header(m, "Subject")).OrderBy(Function(s) s))
 	End Sub
 
-	Private Sub Fill(form As MainForm, recipients As String, cc As String, subject As String, size As String, largestMail As String)
+	''' <summary>
+	''' Fills in the page, presses Send and returns the text of the dialog that ends the send.
+	''' </summary>
+	Private Function Send(form As MainForm, recipients As String, cc As String, subject As String, size As String, largestMail As String) As String
 		Page(form, "$(""to"").value = """ & recipients & """")
 		Page(form, "$(""cc"").value = """ & cc & """")
 		Page(form, "$(""subject"").value = """ & subject & """")
@@ -150,7 +144,10 @@ Public Class SendTests
 		Page(form, "setMailServer(""localhost"")")
 		Page(form, "$(""pictureSize"").value = """ & size & """")
 		Page(form, "$(""maxMailSize"").value = """ & largestMail & """")
-	End Sub
+		Page(form, "$(""send"").click()")
+		WaitFor(Function() Page(form, "$(""dialog"").className") = "popup")
+		Return Page(form, "$(""dialogText"").innerHTML")
+	End Function
 
 	Private Shared Function Header(mail As String, name As String) As String
 		Return Regex.Match(mail, "^" & name & ": (.*?)\r?$", RegexOptions.Multiline).Groups(1).Value
