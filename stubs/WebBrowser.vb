@@ -87,7 +87,7 @@ Public Class Forwarder
 End Class
 
 ''' <summary>
-''' IWebBrowser and INavigation.
+''' The engine behind the IWebBrowser and INavigation proxies.
 ''' </summary>
 Public Class Browser
 	Public Event LoadFinished As LoadFinishedEventHandler
@@ -190,7 +190,7 @@ Public Class Browser
 End Class
 
 ''' <summary>
-''' A document (IDocument, IWindow) or an element (IElement) of the page.
+''' Behind the IDocument, IWindow and IElement proxies: a document of the page, or an element.
 ''' </summary>
 Public Class Page
 	Private ReadOnly node As AngleSharp.Dom.INode
