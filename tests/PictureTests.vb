@@ -46,10 +46,7 @@ Public Class PictureTests
 					Return box IsNot Nothing
 				End Function)
 		Assert.Equal("This folder does not exist", OnUi(Function() box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
-		OnUi(Function()
-				 box.Close()
-				 Return True
-			 End Function)
+		OnUi(Sub() box.Close())
 		Assert.Equal("popup off", Page(form, "$(""scanPopup"").className"))
 
 		Assert.Equal("0", Scan(form, NewFolder(), "True"))
@@ -108,14 +105,13 @@ Public Class PictureTests
 	End Sub
 
 	''' <summary>
-	''' Scans a folder from the add-folder popup, as its Scan button does after "Add folder" disabled
-	''' the page's controls, and returns how many pictures the page then shows.
+	''' Scans a folder from the add-folder popup, as its Scan button does, and returns how many
+	''' pictures the page then shows.
 	''' </summary>
 	Private Function Scan(form As MainForm, folder As String, subFolders As String) As String
-		Page(form, "setControlsDisabled(""y"")")
-		Page(form, "showAddFolderPopup(""" & folder & """, """ & subFolders & """)")
-		Page(form, "$(""scan"").click()")
-		WaitFor(Function() Page(form, "$(""send"").disabled") = "False")
-		Return Page(form, "frameDocument().images.length")
+		Return PicturesAfter(form, Sub()
+									   Page(form, "showAddFolderPopup(""" & folder & """, """ & subFolders & """)")
+									   Page(form, "$(""scan"").click()")
+								   End Sub)
 	End Function
 End Class

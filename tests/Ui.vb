@@ -31,6 +31,10 @@ Public Module Ui
 		Return DirectCast(uiThread.Invoke(work), T)
 	End Function
 
+	Sub OnUi(work As Action)
+		uiThread.Invoke(work)
+	End Sub
+
 	''' <summary>
 	''' Opens the window and waits until its page is loaded and filled in.
 	''' </summary>
@@ -45,10 +49,7 @@ Public Module Ui
 	End Function
 
 	Sub CloseWindow(form As MainForm)
-		OnUi(Function()
-				 form.Close()
-				 Return True
-			 End Function)
+		OnUi(Sub() form.Close())
 	End Sub
 
 	Function Web(form As MainForm) As WebBrowser
@@ -70,14 +71,19 @@ Public Module Ui
 	Sub AddFiles(form As MainForm, expected As Integer, ParamArray files() As String)
 		Dim list As New Specialized.StringCollection()
 		list.AddRange(files)
-		Page(form, "setControlsDisabled(""y"")")
-		OnUi(Function()
-				 form.StartResizing(list, form.thumbnailsSavePath, 128, 128, "AddFiles")
-				 Return True
-			 End Function)
-		WaitFor(Function() Page(form, "$(""send"").disabled") = "False")
-		Assert.Equal(expected.ToString(), Page(form, "frameDocument().images.length"))
+		Assert.Equal(expected.ToString(), PicturesAfter(form, Sub() OnUi(Sub() form.StartResizing(list, form.thumbnailsSavePath, 128, 128, "AddFiles"))))
 	End Sub
+
+	''' <summary>
+	''' Disables the page's controls as "Add folder" does, starts the adding, waits until the program
+	''' enables them again at its end and returns how many pictures the page then shows.
+	''' </summary>
+	Function PicturesAfter(form As MainForm, start As Action) As String
+		Page(form, "setControlsDisabled(""y"")")
+		start()
+		WaitFor(Function() Page(form, "$(""send"").disabled") = "False")
+		Return Page(form, "frameDocument().images.length")
+	End Function
 
 	Sub WaitFor(condition As Func(Of Boolean))
 		Dim deadline As Date = Now.AddSeconds(60)
