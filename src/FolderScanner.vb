@@ -63,8 +63,10 @@ Public Class FolderScanner
 				If (Err.Number > 0) Then
 					Err.Clear()
 				Else
-					'* scan subdir
+					'* scan subdir; one that cannot be read adds nothing and its error is cleared
+					fff = Nothing
 					fff = findFiles(s.FullName, fileMask, scanSubDirs, worker, e)
+					Err.Clear()
 
 					'* add results to stringcollection
 					If Not (fff Is Nothing) Then

@@ -126,7 +126,11 @@ Public Class MailSender
 
 					'* reset packet size
 					curTotalSize = 0
-					' The same message and recipients are reused for the next part.
+					' The same message and recipients are reused for the next part; the sent
+					' attachments are disposed so their files are released.
+					For Each sent As System.Net.Mail.Attachment In mail.Attachments
+						sent.Dispose()
+					Next
 					mail.Attachments.Clear()
 					pkgNr += 1
 				End If
@@ -145,7 +149,7 @@ Public Class MailSender
 					ctDisp.CreationDate = fi2.CreationTime
 					ctDisp.Size = fi.Length
 
-					If (fi.Extension = ".jpg") Then ctDisp.DispositionType = "image/jpeg"
+					If (fi.Extension = ".jpg") Then att2.ContentType.MediaType = "image/jpeg"
 				End If
 
 				mail.Attachments.Add(att2)
@@ -186,6 +190,7 @@ Public Class MailSender
 		Finally
 			'* cleanup
 			mail.Dispose()
+			s.Dispose()
 			e.Result = objMailSend
 		End Try
 	End Sub

@@ -134,9 +134,9 @@ Public Partial Class MainForm
 			case "rotate"
 				Return RotateFlipType.Rotate90FlipNone
 			Case "horizontal"
-				Return RotateFlipType.Rotate180FlipNone
-			Case "vertical"
 				Return RotateFlipType.RotateNoneFlipX
+			Case "vertical"
+				Return RotateFlipType.RotateNoneFlipY
 			Case Else
 				Return RotateFlipType.RotateNoneFlipNone
 		End Select
@@ -150,9 +150,9 @@ Public Partial Class MainForm
 		Select Case ft
 			Case RotateFlipType.Rotate90FlipNone
 				Return "rotate"
-			Case RotateFlipType.Rotate180FlipNone
-				Return "horizontal"
 			Case RotateFlipType.RotateNoneFlipX
+				Return "horizontal"
+			Case RotateFlipType.RotateNoneFlipY
 				Return "vertical"
 			Case Else
 				Return ""
@@ -203,7 +203,7 @@ Public Partial Class MainForm
 
 			' Every thumbnail has a companion file with the same name and a ".dat" extension. Its
 			' first line is the original picture path, and each later line is one edit macro.
-			datFile = Replace(localUri.LocalPath, linfo.Extension, ".dat")
+			datFile = Path.ChangeExtension(localUri.LocalPath, ".dat")
 
 			txt = File.ReadAllText(datFile)
 
@@ -279,7 +279,7 @@ Public Partial Class MainForm
 					Dim linfo as FileInfo = New FileInfo(uriPath.LocalPath)
 
 					Try
-					File.Delete(replace(uriPath.LocalPath, linfo.Extension, ".dat"))
+					File.Delete(Path.ChangeExtension(uriPath.LocalPath, ".dat"))
 					File.Delete(uriPath.LocalPath)
 					Catch ex as exception
 						MsgBox("Error deleting temporary file '" & UriPath.LocalPath & "' : " & ex.message)
@@ -294,10 +294,10 @@ Public Partial Class MainForm
 					editThumbnailPicture(web.Document.InvokeScript("getCurrentToolbarImageId"), RotateFlipType.Rotate90FlipNone)
 
 				Case "HorizontalFlipPicture"
-					editThumbnailPicture(web.Document.InvokeScript("getCurrentToolbarImageId"), RotateFlipType.Rotate180FlipNone)
+					editThumbnailPicture(web.Document.InvokeScript("getCurrentToolbarImageId"), RotateFlipType.RotateNoneFlipX)
 
 				Case "doVerticalFlipPicture"
-					editThumbnailPicture(web.Document.InvokeScript("getCurrentToolbarImageId"), RotateFlipType.RotateNoneFlipX)
+					editThumbnailPicture(web.Document.InvokeScript("getCurrentToolbarImageId"), RotateFlipType.RotateNoneFlipY)
 
 
 				case "AddFile"
@@ -734,7 +734,7 @@ Public Partial Class MainForm
 
 				picFile = New FileInfo(picSrc)
 				if (picFile.Exists) Then
-					specFile = Replace(picSrc, picFile.Extension, ".dat")
+					specFile = Path.ChangeExtension(picSrc, ".dat")
 
 					If (File.Exists(specFile)) Then
 						' Closely resembles jpeg resizing but faster:
@@ -757,10 +757,9 @@ Public Partial Class MainForm
 								If ( Len(ln) > 1 ) then
 									editOp = macrotoEditOp(ln)
 									If (editOp <> RotateFlipType.RotateNoneFlipNone ) Then
-										' The previous bitmap is disposed before the original is
-										' loaded again. Without this the file handles stay open.
-										If (not(resizedImage Is Nothing)) Then resizedImage.Dispose()
-										resizedImage = New Bitmap(mapOrigin)
+										' The original is loaded once, and each edit turns the result
+										' of the edits before it.
+										If (resizedImage Is Nothing) Then resizedImage = New Bitmap(mapOrigin)
 										resizedImage.RotateFlip( editOp)
 
 										resizedImage.Save (fullDestName, encInfo , encPars )
@@ -1118,13 +1117,14 @@ Public Partial Class MainForm
 		Dim folder As String
 
 		For Each folder In folderNames
+			If (Registry.CurrentUser.OpenSubKey(Key + "\" + folder + "\Accounts") Is Nothing) Then Continue For
 			Dim accountNames() As String = Registry.CurrentUser.OpenSubKey( Key + "\" + folder + "\Accounts").GetSubKeyNames()
 			Dim account As String
 			Dim sendValid As String
 
 			For Each account In accountNames
 				sendValid = RegValue (RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts\" + account, "SendValid")
-				If (CBool(SendValid)) Then
+				If (SendValid <> "" AndAlso CBool(SendValid)) Then
 
 					IncrdMailServer = Trim(RegValue (RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts\" + account, "SMTPServer" ))
 
@@ -1199,6 +1199,7 @@ ArbitraryCheck_Outlook_Express:
 
 			win32.SetValue("SenderName", getMailSenderName())
 			win32.SetValue("SenderAddress", getMailSenderAddress())
+			win32.Close()
 
 		Catch e as Exception
 			MsgBox ("Warning: Could not save SMTP server information to the Windows Registry!", MsgBoxStyle.Exclamation, "Error" )
@@ -1218,6 +1219,7 @@ ArbitraryCheck_Outlook_Express:
 			win32 = Registry.CurrentUser.CreateSubKey(key)
 
 			win32.SetValue("SMTPServer", server)
+			win32.Close()
 
 		Catch e As Exception
 			MsgBox ("Warning: Could not save SMTP server information to the Windows Registry!", MsgBoxStyle.Exclamation, "Error" )
@@ -1263,6 +1265,7 @@ ArbitraryCheck_Outlook_Express:
 		Catch E As Exception
 			ErrInfo = E.Message
 		Finally
+			If SubKey IsNot Nothing Then SubKey.Close()
 
 			' When nothing was read and no exception occurred, ErrInfo still gets a message.
 			' Callers can then tell a missing value from a read error.
@@ -1312,6 +1315,7 @@ ArbitraryCheck_Outlook_Express:
 		Catch E As Exception
 			ErrInfo = E.Message
 		Finally
+			If SubKey IsNot Nothing Then SubKey.Close()
 
 		End Try
 

@@ -70,7 +70,7 @@ Public Class PictureResizer
             resultPics(resultIndex).ResizedFile = dest
             resultIndex = resultIndex + 1
             'saving the original path to the Thumbnails-Picture also
-            Dim datDest As String = Replace(dest, theFileInfo.Extension, ".dat")
+            Dim datDest As String = Path.ChangeExtension(dest, ".dat")
             System.IO.File.WriteAllText(datDest, fil)
          End If
          ' Checked only after a file is finished. A cancelled run leaves e.Result unset.

@@ -19,6 +19,14 @@ Public Class PictureTests
 		Assert.Equal(wide, File.ReadAllText(thumb & ".dat"))
 
 		AddFiles(form, 2, wide)
+
+		' A file without an extension keeps its picture beside its .dat file.
+		Dim bare As String = MakeJpeg(Path.Combine(folder, "bare"), 60, 40, 3)
+		AddFiles(form, 3, bare)
+		Using picture As New Bitmap(Path.Combine(form.thumbnailsSavePath, Md5Name(bare)))
+			Assert.Equal(New Size(60, 40), picture.Size)
+		End Using
+		Assert.Equal(bare, File.ReadAllText(Path.Combine(form.thumbnailsSavePath, Md5Name(bare) & ".dat")))
 	End Sub
 
 	<Fact>
@@ -32,6 +40,13 @@ Public Class PictureTests
 		Assert.Equal("1", Scan(form, folder, "False"))
 		Page(form, "clearPictures()")
 		Assert.Equal("2", Scan(form, folder, "True"))
+
+		' A subfolder that cannot be read (its name is not UTF-8) adds nothing and stops no other.
+		Diagnostics.Process.Start("/bin/sh", "-c ""mkdir $(printf '%s/unreadable\377' " & folder & ")""").WaitForExit()
+		Dim scanner As New FolderScanner With {.rootFolder = folder, .scanSubFolders = True}
+		Dim work As New ComponentModel.DoWorkEventArgs(Nothing)
+		scanner.Scan(New ComponentModel.BackgroundWorker With {.WorkerReportsProgress = True}, work)
+		Assert.Equal({Path.Combine(folder, "sub", "below.jpg"), Path.Combine(folder, "top.jpg")}, DirectCast(work.Result, Specialized.StringCollection).Cast(Of String)().OrderBy(Function(f) f))
 	End Sub
 
 	<Fact>
@@ -54,7 +69,7 @@ Public Class PictureTests
 
 	<Fact>
 	Sub EditsTurnTheThumbnailAndAreRecorded()
-		Dim original As String = MakeJpeg(Path.Combine(NewFolder(), "edit.jpg"), 200, 100, 5)
+		Dim original As String = MakeJpeg(Path.Combine(NewFolder(), "edit.jpg"), 200, 100, 5, marked:=True)
 		Dim form As MainForm = Open()
 		AddFiles(form, 1, original)
 		Page(form, "selectPicture(""pic1"")")
@@ -70,6 +85,8 @@ Public Class PictureTests
 		Dim thumb As String = Path.Combine(form.thumbnailsSavePath, Md5Name(original))
 		Using picture As New Bitmap(thumb & ".jpg")
 			Assert.Equal(New Size(64, 128), picture.Size)
+			' Turned right, mirrored left to right, then top to bottom: the red corner ends bottom left.
+			Assert.True(RedAt(picture, 16, 96))
 		End Using
 		Assert.Equal({original, "rotate", "horizontal", "vertical"}, File.ReadAllLines(thumb & ".dat"))
 	End Sub

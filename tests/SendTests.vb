@@ -61,13 +61,15 @@ Public Class SendTests
 	<Fact>
 	Sub SendMailsOriginalsInNumberedPartsWithTheEdits()
 		Dim folder As String = NewFolder()
-		Dim turned As String = MakeJpeg(Path.Combine(folder, "turned.jpg"), 900, 700, 10, noise:=True)
+		Dim turned As String = MakeJpeg(Path.Combine(folder, "turned.jpg"), 900, 700, 10, noise:=True, marked:=True)
 		Dim kept As String = MakeJpeg(Path.Combine(folder, "kept.jpg"), 900, 700, 11, noise:=True)
 		Dim form As MainForm = Open()
 		AddFiles(form, 2, turned, kept)
 		Page(form, "selectPicture(""pic1"")")
 		Page(form, "$(""rotate"").click()")
 		WaitFor(Function() Page(form, "getPictureSrcById(""pic1"")").EndsWith("?1"))
+		Page(form, "$(""horizontal"").click()")
+		WaitFor(Function() Page(form, "getPictureSrcById(""pic1"")").EndsWith("?2"))
 
 		Assert.Equal("Succesfully sent 2 E-Mails", Send(form, "a@example.org;b@example.org", "c@example.org", "Holiday", "original", "1"))
 		Assert.Equal("False", Page(form, "$(""send"").disabled"))
@@ -81,8 +83,9 @@ Public Class SendTests
 		Next
 		Dim sent As List(Of Bitmap) = mails.SelectMany(AddressOf Pictures).ToList()
 		Assert.Equal(2, sent.Count)
-		Assert.Contains(New Size(700, 900), sent.Select(Function(p) p.Size))
 		Assert.Contains(New Size(900, 700), sent.Select(Function(p) p.Size))
+		' Both edits reach the mail: turned right, then mirrored, the red corner is back top left.
+		Assert.True(RedAt(sent.Single(Function(p) p.Size = New Size(700, 900)), 175, 225))
 
 		Using own As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Norratro\CoolPictureMailer")
 			Assert.Equal({"localhost", "Ann Example", "ann@example.org"}, {own.GetValue("SMTPServer"), own.GetValue("SenderName"), own.GetValue("SenderAddress")})

@@ -49,6 +49,9 @@ Public Class StartTests
 			iam.SetValue("SMTP Server", "iam.example.org")
 			manager.SetValue("SMTP Server", "manager.example.org")
 		End Using
+		' Identities come first, but one without accounts and an account without SendValid are passed over.
+		Registry.CurrentUser.CreateSubKey("Software\IncrediMail\Identities\first").Close()
+		Registry.CurrentUser.CreateSubKey("Software\IncrediMail\Identities\second\Accounts\mail").SetValue("SMTPServer", "incredimail.example.org")
 		Try
 			Dim form As MainForm = Open()
 			Assert.Equal("iam.example.org", Page(form, "getMailServer()"))
@@ -57,7 +60,12 @@ Public Class StartTests
 			Registry.CurrentUser.CreateSubKey("Software\Microsoft\IAM\Accounts\00000001").SetValue("Connection Type", "2")
 			form = Open()
 			Assert.Equal("manager.example.org", Page(form, "getMailServer()"))
+
+			Registry.CurrentUser.CreateSubKey("Software\IncrediMail\Identities\second\Accounts\mail").SetValue("SendValid", "1")
+			form = Open()
+			Assert.Equal("incredimail.example.org", Page(form, "getMailServer()"))
 		Finally
+			Registry.CurrentUser.DeleteSubKeyTree("Software\IncrediMail", False)
 			Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\IAM", False)
 			Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Internet Account Manager", False)
 		End Try

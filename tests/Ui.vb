@@ -98,9 +98,10 @@ Public Module Ui
 	End Function
 
 	''' <summary>
-	''' A JPEG of random pixels (noise makes it large) or of one colour.
+	''' A JPEG of random pixels (noise makes it large) or of one colour, with its top left quarter red
+	''' when marked.
 	''' </summary>
-	Function MakeJpeg(file As String, width As Integer, height As Integer, Optional seed As Integer = 0, Optional noise As Boolean = False) As String
+	Function MakeJpeg(file As String, width As Integer, height As Integer, Optional seed As Integer = 0, Optional noise As Boolean = False, Optional marked As Boolean = False) As String
 		Using picture As New Bitmap(width, height, PixelFormat.Format24bppRgb)
 			Dim area As BitmapData = picture.LockBits(New Rectangle(0, 0, width, height), ImageLockMode.WriteOnly, picture.PixelFormat)
 			Dim bytes(area.Stride * height - 1) As Byte
@@ -108,9 +109,18 @@ Public Module Ui
 			If noise Then random.NextBytes(bytes) Else bytes = Enumerable.Repeat(CByte(seed Mod 256), bytes.Length).ToArray()
 			Marshal.Copy(bytes, 0, area.Scan0, bytes.Length)
 			picture.UnlockBits(area)
+			If marked Then Graphics.FromImage(picture).FillRectangle(Brushes.Red, 0, 0, width \ 2, height \ 2)
 			picture.Save(file, ImageFormat.Jpeg)
 		End Using
 		Return file
+	End Function
+
+	''' <summary>
+	''' Whether a marked picture's red quarter has come to lie around this point.
+	''' </summary>
+	Function RedAt(picture As Bitmap, x As Integer, y As Integer) As Boolean
+		Dim colour As Color = picture.GetPixel(x, y)
+		Return colour.R > 200 AndAlso colour.G < 80 AndAlso colour.B < 80
 	End Function
 
 	Function Md5Name(file As String) As String
