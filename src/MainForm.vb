@@ -197,7 +197,6 @@ Public Partial Class MainForm
 			web.Document.InvokeScript("reloadPicture", args)
 
 			' Update .dat file
-			Dim linfo as New FileInfo (localUri.LocalPath )
 			Dim datFile as String
 			Dim txt as String
 
@@ -276,7 +275,6 @@ Public Partial Class MainForm
 					If (elipsisPos > 0) Then filename = Strings.Left(filename, elipsisPos -1)
 
 					Dim uriPath as New Uri(fileName)
-					Dim linfo as FileInfo = New FileInfo(uriPath.LocalPath)
 
 					Try
 					File.Delete(Path.ChangeExtension(uriPath.LocalPath, ".dat"))
@@ -1117,8 +1115,7 @@ Public Partial Class MainForm
 		Dim folder As String
 
 		For Each folder In folderNames
-			If (Registry.CurrentUser.OpenSubKey(Key + "\" + folder + "\Accounts") Is Nothing) Then Continue For
-			Dim accountNames() As String = Registry.CurrentUser.OpenSubKey( Key + "\" + folder + "\Accounts").GetSubKeyNames()
+			Dim accountNames As StringCollection = RegKeys(RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts")
 			Dim account As String
 			Dim sendValid As String
 
