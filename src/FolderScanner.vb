@@ -22,7 +22,7 @@ Public Class FolderScanner
 #Region "Scan - main scanner function"
 	Public Sub Scan(ByVal worker As System.ComponentModel.BackgroundWorker, ByVal e As System.ComponentModel.DoWorkEventArgs)
 		Dim foundFiles() As String
-		Dim s1 As New Specialized.StringCollection()
+		Dim files As New Specialized.StringCollection()
 		Dim curDir As String
 		Dim i As Integer
 
@@ -31,29 +31,29 @@ Public Class FolderScanner
 
 		'* Find the files in root and subdirs
 		foundFiles = findFiles(rootFolder, Me.fileMask, scanSubFolders, worker, e)
-		If Not (foundFiles Is Nothing) AndAlso Not (foundFiles(0) Is Nothing) Then s1.AddRange(foundFiles)
+		If Not (foundFiles Is Nothing) AndAlso Not (foundFiles(0) Is Nothing) Then files.AddRange(foundFiles)
 
 		'* Ignore unwanted subdirectories
 		For Each curDir In ignoreDirs
 			' Walk backwards so RemoveAt does not shift entries still to be checked.
-			For i = s1.Count - 1 To 0 Step -1
+			For i = files.Count - 1 To 0 Step -1
 				' Case-insensitive substring test on the whole path, so an entry also matches file
 				' names and any folder whose name contains it.
-				If (InStr(s1(i), curDir, CompareMethod.Text) > 0) Then
-					s1.RemoveAt(i)
+				If (InStr(files(i), curDir, CompareMethod.Text) > 0) Then
+					files.RemoveAt(i)
 				End If
 			Next
 		Next
 
-		e.Result = s1
+		e.Result = files
 	End Sub
 #End Region
 
 #Region "findFiles :: find matching files in a folder"
 	Private Function findFiles(ByVal startDir As String, ByVal fileMask As String, ByVal scanSubDirs As Boolean, ByRef worker As System.ComponentModel.BackgroundWorker, ByRef e As System.ComponentModel.DoWorkEventArgs) As String()
 		Dim d As New IO.DirectoryInfo(startDir)
-		Dim s1 As New Specialized.StringCollection()
-		Dim fff() As String
+		Dim files As New Specialized.StringCollection()
+		Dim subDirFiles() As String
 		'* Try to find matching files
 		On Error Resume Next
 
@@ -64,15 +64,15 @@ Public Class FolderScanner
 					Err.Clear()
 				Else
 					'* scan subdir; one that cannot be read adds nothing and its error is cleared
-					fff = Nothing
-					fff = findFiles(s.FullName, fileMask, scanSubDirs, worker, e)
+					subDirFiles = Nothing
+					subDirFiles = findFiles(s.FullName, fileMask, scanSubDirs, worker, e)
 					Err.Clear()
 
 					'* add results to stringcollection
-					If Not (fff Is Nothing) Then
+					If Not (subDirFiles Is Nothing) Then
 						' An empty folder returns one Nothing element and a cancelled scan returns
 						' Nothing; neither is added.
-						If Not (fff(0) Is Nothing) Then s1.AddRange(fff)
+						If Not (subDirFiles(0) Is Nothing) Then files.AddRange(subDirFiles)
 					End If
 				End If
 
@@ -102,17 +102,17 @@ Public Class FolderScanner
 			End If
 
 			'* add to stringcollection
-			s1.Add(fi.FullName)
+			files.Add(fi.FullName)
 		Next
 
 		Dim f() As String
-		If Not (s1.Count > 0) Then
+		If Not (files.Count > 0) Then
 			' Yields one Nothing element instead of an empty array; the recursive caller tests
 			' element 0 for this.
 			ReDim f(0)
 		Else
-			ReDim f(s1.Count - 1)
-			s1.CopyTo(f, 0)
+			ReDim f(files.Count - 1)
+			files.CopyTo(f, 0)
 		End If
 
 		Return f
