@@ -32,7 +32,7 @@ Public Class MailSender
 		Dim mail As New MailMessage()
 		Dim s As New SmtpClient(SMTPServer, SMTPPort)
 		Dim f As String		'* file obj
-		Dim [of] As String		'* original file obj
+		Dim originalFile As String		'* original file obj
 		Dim fi As IO.FileInfo
 		Dim attSize As Long		'* current attachment size
 		Dim curTotalSize As Long
@@ -41,10 +41,10 @@ Public Class MailSender
 		Dim timeOutMS As Long = 0
 
 		'* @return var
-		Dim objMailSend As New MailSenderResult()
-		objMailSend.mailOK = False
-		objMailSend.errStr = "no error"
-		objMailSend.sentCount = 0
+		Dim result As New MailSenderResult()
+		result.mailOK = False
+		result.errStr = "no error"
+		result.sentCount = 0
 
 		_worker = worker	'* set global var for reporting progress
 		_MaxMailSizeInBytes = 1024 * MaxMailSizeInMB
@@ -54,11 +54,11 @@ Public Class MailSender
 		s.Timeout = 300000	'* timeout after 5 minutes!
 
 		Try
-			For Each dt In Recipients
-				If (dt <> "" And InStr(1, dt, "@", CompareMethod.Text) > 0) Then mail.To.Add(dt)
+			For Each address In Recipients
+				If (address <> "" And InStr(1, address, "@", CompareMethod.Text) > 0) Then mail.To.Add(address)
 			Next
-			For Each dt In CC
-				If (dt <> "" And InStr(1, dt, "@", CompareMethod.Text) > 0) Then mail.CC.Add(dt)
+			For Each address In CC
+				If (address <> "" And InStr(1, address, "@", CompareMethod.Text) > 0) Then mail.CC.Add(address)
 			Next
 
 			mail.Subject = Subject
@@ -73,7 +73,6 @@ Public Class MailSender
 			' Dry run of the split rule below, so every part's subject can carry the total count.
 			For Each att In Attachments
 				f = getAttachmentFile(att)
-				[of] = getOriginalFile(att)
 				fi = New System.IO.FileInfo(f)
 				attSize = getAttachmentSize(fi.Length)
 
@@ -94,7 +93,7 @@ Public Class MailSender
 
 			For Each att In Attachments
 				f = getAttachmentFile(att)
-				[of] = getOriginalFile(att)
+				originalFile = getOriginalFile(att)
 				fi = New System.IO.FileInfo(f)
 				attSize = getAttachmentSize(fi.Length)
 
@@ -137,11 +136,11 @@ Public Class MailSender
 
 				'* add attachment to the current group
 				'* add file attachment
-				Dim att2 As New System.Net.Mail.Attachment(f)
-				Dim ctDisp As System.Net.Mime.ContentDisposition = att2.ContentDisposition
+				Dim attachment As New System.Net.Mail.Attachment(f)
+				Dim ctDisp As System.Net.Mime.ContentDisposition = attachment.ContentDisposition
 				' The original file supplies the shown name and creation date; the attached file
 				' supplies the content and size.
-				Dim fi2 As New IO.FileInfo([of])
+				Dim fi2 As New IO.FileInfo(originalFile)
 
 				If (fi2.Exists) Then
 					'* set original file details
@@ -149,10 +148,10 @@ Public Class MailSender
 					ctDisp.CreationDate = fi2.CreationTime
 					ctDisp.Size = fi.Length
 
-					If (fi.Extension = ".jpg") Then att2.ContentType.MediaType = "image/jpeg"
+					If (fi.Extension = ".jpg") Then attachment.ContentType.MediaType = "image/jpeg"
 				End If
 
-				mail.Attachments.Add(att2)
+				mail.Attachments.Add(attachment)
 
 				curTotalSize += attSize
 			Next
@@ -180,18 +179,18 @@ Public Class MailSender
 				s.Send(mail)
 			End If
 
-			objMailSend.sentCount = pkgNr
-			objMailSend.mailOK = True
+			result.sentCount = pkgNr
+			result.mailOK = True
 
 		Catch ex As Exception
 			'* catch exception and return result as false
-			objMailSend.errStr = ex.Message
+			result.errStr = ex.Message
 
 		Finally
 			'* cleanup
 			mail.Dispose()
 			s.Dispose()
-			e.Result = objMailSend
+			e.Result = result
 		End Try
 	End Sub
 #End Region
