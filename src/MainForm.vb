@@ -93,7 +93,6 @@ Public Partial Class MainForm
 
 	Sub setPageControlsEnabled(enabled As Boolean)
 		Dim args(0) As String
-		Const maxchars As Integer = 40
 
 
 		' The script expects "y" to disable the controls, so enabled = False sends "y".
@@ -416,8 +415,7 @@ Public Partial Class MainForm
 	End Sub
 
 	Sub WorkerResizerRunWorkerCompleted(sender As [Object], e As RunWorkerCompletedEventArgs)
-		Dim x as object = e.Result
-		Dim res As PictureResizerResult = DirectCast(x, PictureResizerResult)
+		Dim res As PictureResizerResult = DirectCast(e.Result, PictureResizerResult)
 
 		' The same resizer worker serves both adding thumbnails and sending. threadContextId
 		' decides which path the result takes. Starting it again while it is busy makes
@@ -514,9 +512,6 @@ Public Partial Class MainForm
 	Function addPictures(ByRef pics As PicInfo()) As Boolean
 		Dim picFile As FileInfo
 		Dim thumbsFolder As DirectoryInfo = New DirectoryInfo( thumbnailsSavePath)
-		Dim cnt As Integer = 0
-		Dim verticalPos As Integer = 0
-		Dim y as String        = ""
 		Dim args(2) As Object
 
 		For Each p As PicInfo In pics
@@ -525,21 +520,13 @@ Public Partial Class MainForm
 			End If
 
 			picFile     =  New Fileinfo (p.ResizedFile)
-			verticalPos = p.resizeHeight
-			Dim horizontalPos As Integer = p.resizeWidth
 
-			y = thumbsFolder.Name + "/" + picFile.Name
-
-
-			args(0) = y
-			args(1) = verticalPos
-			args(2) = horizontalPos
+			args(0) = thumbsFolder.Name + "/" + picFile.Name
+			args(1) = p.resizeHeight
+			args(2) = p.resizeWidth
 
 
 			web.Document.InvokeScript("insertPicture", args )
-
-
-			cnt +=1
 
 
 		Next
@@ -1027,8 +1014,7 @@ Public Partial Class MainForm
 	End Sub
 
 	Sub WorkerMailerRunWorkerCompleted(sender As [Object], e As RunWorkerCompletedEventArgs)
-		Dim s As Object = e.Result
-		Dim res As MailSenderResult = DirectCast(s, MailSenderResult)
+		Dim res As MailSenderResult = DirectCast(e.Result, MailSenderResult)
 
 		web.Document.InvokeScript("hideProgressPopup")
 		setPageControlsEnabled(True)
