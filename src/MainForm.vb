@@ -54,7 +54,7 @@ Public Partial Class MainForm
 			Else
 				' An existing cache is emptied at start-up so thumbnails from an earlier run are
 				' not shown again.
-				cleanThumnailCache()
+				cleanThumbnailCache()
 			End If
 
 		Catch e As Exception
@@ -165,13 +165,13 @@ Public Partial Class MainForm
 
 		Dim src_file As String = getPictureByID(picId)
 		Dim args(2) As String
-		Dim elipsisPos As integer
+		Dim queryPos As integer
 		Dim newHeight, newWidth As Integer
 		Dim tempFile as String
 
 
-		elipsisPos = InStr(1, src_file, "?", CompareMethod.Text)
-		If (elipsisPos > 0) Then src_file = Strings.Left(src_file, elipsisPos-1)
+		queryPos = InStr(1, src_file, "?", CompareMethod.Text)
+		If (queryPos > 0) Then src_file = Strings.Left(src_file, queryPos-1)
 
 		dim localUri as New Uri (src_file)
 		' rotatePicture opens dst with FileMode.Create before it reads src. Passing the same path
@@ -268,10 +268,10 @@ Public Partial Class MainForm
 					' Hmm, user deleted a picture.
 
 					Dim fileName as String = web.Document.InvokeScript("getLastDeletedPicture")
-					Dim elipsisPos as integer
+					Dim queryPos as integer
 
-					elipsisPos = InStr(1, fileName, "?", CompareMethod.Text)
-					If (elipsisPos > 0) Then filename = Strings.Left(filename, elipsisPos -1)
+					queryPos = InStr(1, fileName, "?", CompareMethod.Text)
+					If (queryPos > 0) Then filename = Strings.Left(filename, queryPos -1)
 
 					Dim uriPath as New Uri(fileName)
 
@@ -284,7 +284,7 @@ Public Partial Class MainForm
 
 
 				Case "ClearCache"
-					cleanThumnailCache()
+					cleanThumbnailCache()
 
 
 				Case "RotatePicture"
@@ -393,16 +393,16 @@ Public Partial Class MainForm
 
 	Sub StartResizing (input_files As StringCollection, outputFolder As String, height As Integer, width As Integer, threadContextID As String)
 
-		Dim workerScaler As New PictureResizer
+		Dim resizer As New PictureResizer
 		web.Document.InvokeScript("showResizingPopup")
 
-		workerScaler.Files 			= input_files
-		workerScaler.outputFolder 	= outputFolder
-		workerScaler._resizeHeight 	= height
-		workerScaler._resizeWidth  	= width
-		workerScaler.threadContextId = threadContextID
+		resizer.Files 			= input_files
+		resizer.outputFolder 	= outputFolder
+		resizer._resizeHeight 	= height
+		resizer._resizeWidth  	= width
+		resizer.threadContextId = threadContextID
 
-		workerResizer.RunWorkerAsync(workerScaler)
+		workerResizer.RunWorkerAsync(resizer)
 	End Sub
 
 	Sub WorkerResizerDoWork(sender As [Object], e As DoWorkEventArgs)
@@ -478,7 +478,7 @@ Public Partial Class MainForm
 	''' <summary>
 	''' Erase thumbnail cache
 	''' </summary>
-	Sub cleanThumnailCache()
+	Sub cleanThumbnailCache()
 		emptyFolder(thumbnailsSavePath)
 	End Sub
 
@@ -615,7 +615,7 @@ Public Partial Class MainForm
 	End Sub
 
 	Sub MainFormFormClosed(sender As [Object], e As FormClosedEventArgs)
-		cleanThumnailCache()
+		cleanThumbnailCache()
 	End Sub
 
 	'
@@ -641,10 +641,10 @@ Public Partial Class MainForm
 	Function doSendMail() As Boolean
 		Dim output_folder As String = thumbnailsSavePath
 		Dim result As Boolean = false
-		Dim picFiles       As HtmlDocument
+		Dim picDocument    As HtmlDocument
 		Dim picFile        As FileInfo
 		Dim picSrc         As String
-		Dim specFile       As String
+		Dim datFile        As String
 		Dim picUri         As Uri
 		Dim img            As HtmlElement
 		Dim firstLine      As Boolean
@@ -705,12 +705,12 @@ Public Partial Class MainForm
 		'
 		web.Document.InvokeScript("showScanFolderPopup")
 
-		picFiles = web.Document.Window.Frames(0).Document
-		For Each img In picFiles.Images
+		picDocument = web.Document.Window.Frames(0).Document
+		For Each img In picDocument.Images
 			picSrc   = img.GetAttribute("src")
 
-			Dim elipsisPos As Integer = InStr(1, picSrc, "?", CompareMethod.Text)
-			If elipsisPos > 0 Then picSrc = Strings.Left(picSrc, elipsisPos-1)
+			Dim queryPos As Integer = InStr(1, picSrc, "?", CompareMethod.Text)
+			If queryPos > 0 Then picSrc = Strings.Left(picSrc, queryPos-1)
 
 
 			If (InStr(1, picSrc, "spacer", CompareMethod.Text) = 0) Then
@@ -719,22 +719,22 @@ Public Partial Class MainForm
 
 				picFile = New FileInfo(picSrc)
 				if (picFile.Exists) Then
-					specFile = Path.ChangeExtension(picSrc, ".dat")
+					datFile = Path.ChangeExtension(picSrc, ".dat")
 
-					If (File.Exists(specFile)) Then
+					If (File.Exists(datFile)) Then
 						' Closely resembles jpeg resizing but faster:
-						Dim lines() As String = File.ReadAllLines(specFile)
+						Dim lines() As String = File.ReadAllLines(datFile)
 						Dim ln As String
 
-						Dim mapOrigin As String = ""
+						Dim originalFile As String = ""
 						Dim fullDestName As String = ""
 
-						Dim resizedImage As Bitmap = Nothing
+						Dim editedImage As Bitmap = Nothing
 						firstLine = true
 
 						For Each ln In lines
 							If (firstLine) Then
-								mapOrigin    = ln
+								originalFile = ln
 								fullDestName = output_folder & picFile.Name
 								firstline = False
 							Else
@@ -744,10 +744,10 @@ Public Partial Class MainForm
 									If (editOp <> RotateFlipType.RotateNoneFlipNone ) Then
 										' The original is loaded once, and each edit turns the result
 										' of the edits before it.
-										If (resizedImage Is Nothing) Then resizedImage = New Bitmap(mapOrigin)
-										resizedImage.RotateFlip( editOp)
+										If (editedImage Is Nothing) Then editedImage = New Bitmap(originalFile)
+										editedImage.RotateFlip( editOp)
 
-										resizedImage.Save (fullDestName, encInfo , encPars )
+										editedImage.Save (fullDestName, encInfo , encPars )
 
 									End If
 								End If
@@ -758,12 +758,12 @@ Public Partial Class MainForm
 						If ( firstline ) Then
 							MsgBox("err firstline = true ")
 						Else
-							If Not (resizedImage is nothing ) Then
-								resizedImage.Dispose()
+							If Not (editedImage is nothing ) Then
+								editedImage.Dispose()
 							Else
 								' When no edit was recorded, the original file is sent as it is
 								' and nothing is written to the output folder.
-								fullDestname = mapOrigin
+								fullDestname = originalFile
 							End If
 
 							outputFiles.Add(  fullDestname )
@@ -803,25 +803,25 @@ Public Partial Class MainForm
 
 		Else
 			' VB sizes the array to Count+1 slots, and the ReDim below trims it to the slots
-			' actually filled. With 3 files, x(3) has 4 slots, i ends at 3, and ReDim x(2) keeps
-			' 3. If every entry is empty, i is 0 and x(-1) gives a zero-length array.
-			Dim x(outputFiles.Count) As PicInfo
+			' actually filled. With 3 files, pics(3) has 4 slots, i ends at 3, and ReDim pics(2) keeps
+			' 3. If every entry is empty, i is 0 and pics(-1) gives a zero-length array.
+			Dim pics(outputFiles.Count) As PicInfo
 			Dim i as Integer = 0
-			For Each y As String In outputFiles
-				If Not ( String.IsNullOrEmpty(y) ) Then
-					x(i) = New PicInfo
+			For Each fileName As String In outputFiles
+				If Not ( String.IsNullOrEmpty(fileName) ) Then
+					pics(i) = New PicInfo
 
-					x(i).OriginalFile = y
-					x(i).ResizedFile  = y
+					pics(i).OriginalFile = fileName
+					pics(i).ResizedFile  = fileName
 
 					i += 1
 				End If
 			Next
 
-			ReDim Preserve x(i-1)
+			ReDim Preserve pics(i-1)
 
 			' False means a validation check in doSendMailPart2 failed before the mailer started.
-			If Not doSendMailPart2(x) Then
+			If Not doSendMailPart2(pics) Then
 				setPageControlsEnabled(True)
 			End If
 
@@ -1060,7 +1060,7 @@ Public Partial Class MainForm
 		web.Tag = "ok"
 
 		Dim Key As String
-		Dim IncrdMailServer As String = ""
+		Dim smtpServer As String = ""
 
 		Dim senderName    As String = ""
 		Dim senderAddress As String = ""
@@ -1079,12 +1079,12 @@ Public Partial Class MainForm
 
 
 		' First, attempt to retrieve a previous SMTP server from our registry:
-		IncrdMailServer = RegValue(RegistryHive.CurrentUser, "Software\Norratro\CoolPictureMailer", "SMTPServer")
+		smtpServer = RegValue(RegistryHive.CurrentUser, "Software\Norratro\CoolPictureMailer", "SMTPServer")
 		' The server is looked up in this order: the value saved by this program, then the
 		' accounts under the identities key, then the IAM accounts, then the Internet Account
 		' Manager accounts. The first non-empty server wins and ends the search.
-		If (IncrdMailServer <> "") Then
-			setSMTPServer(IncrdMailServer)
+		If (smtpServer <> "") Then
+			setSMTPServer(smtpServer)
 			Exit Sub
 		End If
 
@@ -1107,12 +1107,12 @@ Public Partial Class MainForm
 
 			For Each account In accountNames
 				sendValid = RegValue (RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts\" + account, "SendValid")
-				If (SendValid <> "" AndAlso CBool(SendValid)) Then
+				If (sendValid <> "" AndAlso CBool(sendValid)) Then
 
-					IncrdMailServer = Trim(RegValue (RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts\" + account, "SMTPServer" ))
+					smtpServer = Trim(RegValue (RegistryHive.CurrentUser, Key + "\" + folder + "\Accounts\" + account, "SMTPServer" ))
 
-					If   (IncrdMailServer <> "") Then
-						setSMTPServer(IncrdMailServer)
+					If   (smtpServer <> "") Then
+						setSMTPServer(smtpServer)
 						Exit Sub
 					End If
 				End If
@@ -1131,22 +1131,22 @@ IncrediMail_Old_Check: ' If you think this is ugly, you're probably right
 
 		Dim logonNames() As String = Registry.CurrentUser.OpenSubKey(key).GetSubKeyNames()
 		Dim logon        As String
-		Dim [cType]      As String
+		Dim connectionType As String
 
 		For Each logon In logonNames
-			[cType]   = RegValue (RegistryHive.CurrentUser, key + "\" + logon, "Connection Type")
+			connectionType = RegValue (RegistryHive.CurrentUser, key + "\" + logon, "Connection Type")
 
-			If ([cType] <> "" and isNumeric([cType])) Then
+			If (connectionType <> "" and isNumeric(connectionType)) Then
 				' Only accounts whose "Connection Type" is the number 3 are considered.
-				If CInt([cType]) = 3 Then
-					IncrdMailServer = RegValue (RegistryHive.CurrentUser, key + "\" + logon, "SMTP Server")
+				If CInt(connectionType) = 3 Then
+					smtpServer = RegValue (RegistryHive.CurrentUser, key + "\" + logon, "SMTP Server")
 
-					If (IncrdMailServer <> "") Then
-						setSMTPServer(IncrdMailServer)
+					If (smtpServer <> "") Then
+						setSMTPServer(smtpServer)
 						Exit Sub
 					End If
-				End If ' if ctype = 3
-			End If ' if ctype is numeric
+				End If ' if connectionType = 3
+			End If ' if connectionType is numeric
 
 		Next
 
@@ -1161,10 +1161,10 @@ ArbitraryCheck_Outlook_Express:
 		Dim id   As String
 
 		For Each id In ids
-			IncrdMailServer = RegValue (RegistryHive.CurrentUser, key + "\" + id, "SMTP Server")
+			smtpServer = RegValue (RegistryHive.CurrentUser, key + "\" + id, "SMTP Server")
 
-			If (IncrdMailServer <> "") Then
-				setSMTPServer(IncrdMailServer)
+			If (smtpServer <> "") Then
+				setSMTPServer(smtpServer)
 				Exit Sub
 			End If
 		Next
