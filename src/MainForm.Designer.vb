@@ -5,7 +5,7 @@ Partial Class MainForm
 	Private workerMailer As System.ComponentModel.BackgroundWorker
 	Private openFile As System.Windows.Forms.OpenFileDialog
 	Private workerResizer As System.ComponentModel.BackgroundWorker
-	Private backgroundWorker1 As System.ComponentModel.BackgroundWorker
+	Private workerScanner As System.ComponentModel.BackgroundWorker
 	Private folderBrowser As System.Windows.Forms.FolderBrowserDialog
 	Private web As System.Windows.Forms.WebBrowser
 
@@ -22,7 +22,7 @@ Partial Class MainForm
 		Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(MainForm))
 		Me.web = New System.Windows.Forms.WebBrowser
 		Me.folderBrowser = New System.Windows.Forms.FolderBrowserDialog
-		Me.backgroundWorker1 = New System.ComponentModel.BackgroundWorker
+		Me.workerScanner = New System.ComponentModel.BackgroundWorker
 		Me.workerResizer = New System.ComponentModel.BackgroundWorker
 		Me.openFile = New System.Windows.Forms.OpenFileDialog
 		Me.workerMailer = New System.ComponentModel.BackgroundWorker
@@ -41,13 +41,13 @@ Partial Class MainForm
 		AddHandler Me.web.Navigating, AddressOf Me.WebNavigating
 		AddHandler Me.web.DocumentCompleted, AddressOf Me.WebDocumentCompleted
 		' 
-		' backgroundWorker1
+		' workerScanner
 		' 
-		Me.backgroundWorker1.WorkerReportsProgress = true
-		Me.backgroundWorker1.WorkerSupportsCancellation = true
-		AddHandler Me.backgroundWorker1.DoWork, AddressOf Me.BackgroundWorker1DoWork
-		AddHandler Me.backgroundWorker1.RunWorkerCompleted, AddressOf Me.BackgroundWorker1RunWorkerCompleted
-		AddHandler Me.backgroundWorker1.ProgressChanged, AddressOf Me.BackgroundWorker1ProgressChanged
+		Me.workerScanner.WorkerReportsProgress = true
+		Me.workerScanner.WorkerSupportsCancellation = true
+		AddHandler Me.workerScanner.DoWork, AddressOf Me.WorkerScannerDoWork
+		AddHandler Me.workerScanner.RunWorkerCompleted, AddressOf Me.WorkerScannerRunWorkerCompleted
+		AddHandler Me.workerScanner.ProgressChanged, AddressOf Me.WorkerScannerProgressChanged
 		' 
 		' workerResizer
 		' 

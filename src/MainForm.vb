@@ -352,7 +352,7 @@ Public Partial Class MainForm
 	'  S T A R T   B A C K G R O U N D   W O R K E R   (Folder Scan thread)
 	'------------------------------------------------------------------------
 
-	Sub BackgroundWorker1RunWorkerCompleted(sender As [Object], e As RunWorkerCompletedEventArgs)
+	Sub WorkerScannerRunWorkerCompleted(sender As [Object], e As RunWorkerCompletedEventArgs)
 
 		web.Document.InvokeScript("onScanFolderDone")
 
@@ -360,14 +360,14 @@ Public Partial Class MainForm
 		StartResizing (files, thumbnailsSavePath, 128, 128, "AddFolder")
 	End Sub
 
-	Sub BackgroundWorker1ProgressChanged(sender As [Object], e As ProgressChangedEventArgs)
+	Sub WorkerScannerProgressChanged(sender As [Object], e As ProgressChangedEventArgs)
 		Dim currentState As FolderScanner.CurrentState = DirectCast(e.UserState,FolderScanner.CurrentState)
 
 		OnScanningDir(currentState.curDir)
 
 	End Sub
 
-	Sub BackgroundWorker1DoWork(sender As [Object], e As DoWorkEventArgs)
+	Sub WorkerScannerDoWork(sender As [Object], e As DoWorkEventArgs)
 		' On a side note. Why is almost every BackgroundWorker tutorial so ugly ?
 		Dim worker As BackgroundWorker = DirectCast(sender, BackgroundWorker)
 		Dim arg As FolderScanner = DirectCast(e.Argument, FolderScanner)
@@ -386,7 +386,7 @@ Public Partial Class MainForm
 		' new pictures.
 		folderScanInstance.ignoreDirs.Add (thumbnailsSavePath)
 
-		backgroundWorker1.RunWorkerAsync(folderScanInstance)
+		workerScanner.RunWorkerAsync(folderScanInstance)
 
 	End Sub
 
