@@ -209,6 +209,8 @@ Public Class Page
 		' Mono's HtmlDocument.InvokeScript hands the call as eval ('name("a","b")'); a single quote in
 		' an argument would end that string early, so the call inside is run as it is.
 		If script.StartsWith("eval ('") AndAlso script.EndsWith("');") Then script = script.Substring(7, script.Length - 10)
+		' A line break in an argument (a mail server's reply ends with one) would end its string literal.
+		script = script.Replace(vbCr, "\r").Replace(vbLf, "\n")
 		Dim result As Object = DirectCast(node, AngleSharp.Dom.IDocument).ExecuteScript(script)
 		Return If(result Is Nothing, Nothing, result.ToString())
 	End Function

@@ -116,6 +116,19 @@ Public Class SendTests
 	End Sub
 
 	<Fact>
+	Sub SendShowsTheServersRefusal()
+		Dim form As MainForm = Open()
+		AddFiles(form, 1, MakeJpeg(Path.Combine(NewFolder(), "any.jpg"), 60, 40, 14))
+		' Without its tmp folder the server answers the mail with an error reply.
+		Directory.Delete(Path.Combine(server.Folder, "tmp"))
+		Try
+			Assert.StartsWith("Sorry, but there was an error sending e-mail:", Send(form, "friend@example.org", "", "Holiday", "original", "2"))
+		Finally
+			Directory.CreateDirectory(Path.Combine(server.Folder, "tmp"))
+		End Try
+	End Sub
+
+	<Fact>
 	Sub PartCountMatchesTheMailsSentWhenTheFirstPictureIsOverTheLimit()
 		Dim folder As String = NewFolder()
 		Dim oversized As String = Path.Combine(folder, "oversized.jpg")
